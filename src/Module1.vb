@@ -87,7 +87,7 @@ Module Module1
         Dim Host_ID As String = MyLine(2).Trim()
         ' Comma is forbidden in the ID.
         If InStr(Host_ID, ",") > 0 Then
-            CommErrMsg(Host_URL & Get_abbreviation_str(ShowMsgErr9), "", 2)
+            CommErrMsg(Host_URL & ShowMsgErr9, "", 2)
         End If
         Console.ForegroundColor = ConsoleColor.Cyan
         Console.Write("< Target URL   > ")
