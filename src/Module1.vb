@@ -154,7 +154,7 @@ Module Module1
             ContentReady = TestElements(Elements_Data, Target_Type, returnVal)
             tryT += 1
             ' After the third failed parse, tryT is 4 and the process exits with code 4.
-            If tryT = 4 Then
+            If tryT = 4 AndAlso ContentReady = False Then
                 CommErrMsg(ShowMsgErr6, Elements_Data, 4)
             End If
         End While
