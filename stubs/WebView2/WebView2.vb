@@ -33,7 +33,7 @@ Namespace Core
 
     Public Class CoreWebView2
         Private ReadOnly Owner As WinForms.WebView2
-        Private Page As New HtmlDocument()
+        Private ReadOnly Page As New HtmlDocument()
         Friend Sub New(Owner As WinForms.WebView2)
             Me.Owner = Owner
         End Sub
@@ -41,7 +41,6 @@ Namespace Core
             Dim Args As New CoreWebView2NavigationCompletedEventArgs(True, Nothing)
             Try
                 Using Client As New WebClient With {.Encoding = Text.Encoding.UTF8}
-                    Page = New HtmlDocument()
                     Page.LoadHtml(Client.DownloadString(uri))
                 End Using
             Catch ex As WebException When ex.Status = WebExceptionStatus.ProtocolError
