@@ -162,7 +162,7 @@ Module Module1
             Case 0
             Case 1
                 ' Numeric mode sends the reformatted double, so "007.50" is sent as 7.5.
-                Elements_Data = returnVal.ToString
+                Elements_Data = returnVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End Select
 
         Console.ForegroundColor = ConsoleColor.Cyan
@@ -184,8 +184,8 @@ Module Module1
         While True
             Console.WriteLine("Connecting to Host... " & try3.ToString & "/3 trying...")
             Console.WriteLine("")
-            ' ConnectToUrlAsync escapes this query before sending it.
-            ConnectToUrlAsync(Host_URL, "?id=" & Host_ID & "&text=" & Elements_Data)
+            ' Each value is escaped, so "&", "=" and "#" in it reach the host as data.
+            ConnectToUrlAsync(Host_URL, "?id=" & System.Uri.EscapeDataString(Host_ID) & "&text=" & System.Uri.EscapeDataString(Elements_Data))
             While Host_Connect_done = False
                 System.Windows.Forms.Application.DoEvents()
                 Thread.Sleep(10)
@@ -249,7 +249,7 @@ Module Module1
                     Return True
                 End If
             Case 1
-                If Double.TryParse(InputStr, returnVal) Then
+                If Double.TryParse(InputStr, System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, returnVal) Then
                     Return True
                 End If
         End Select
@@ -296,7 +296,7 @@ Module Module1
     Private Async Sub ConnectToUrlAsync(ByVal url_addr As String, url_path As String, Optional ByVal timeout_sec As Integer = 30)
         Using client As New HttpClient()
             Try
-                Dim myUrl As String = url_addr & System.Uri.EscapeUriString(url_path)
+                Dim myUrl As String = url_addr & url_path
                 client.Timeout = TimeSpan.FromSeconds(timeout_sec)
                 Dim response As HttpResponseMessage = Await client.GetAsync(myUrl)
                 If response.IsSuccessStatusCode Then

@@ -37,6 +37,8 @@ Public Class SheetHelperTests
     Private Shared Function Start(Exe As String, ParamArray Args As String()) As Process
         Dim Info As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Exe)}.Concat(Args).Select(Function(a) """" & a & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
+        ' A culture whose decimal separator is a comma, so numbers must be read and sent culture-free.
+        Info.EnvironmentVariables("LANG") = "de_DE.UTF-8"
         Return Process.Start(Info)
     End Function
 
@@ -75,9 +77,9 @@ Public Class SheetHelperTests
 
     <Fact>
     Public Sub TextModeSendsTheText()
-        Dim Result = Send("<p>hello big world</p>", "//p", "0")
+        Dim Result = Send("<p>hello &amp; big = world #1</p>", "//p", "0")
         Assert.Equal(0, Result.Code)
-        Assert.Equal({"ID1,hello big world"}, File.ReadAllLines(Sheet))
+        Assert.Equal({"ID1,hello & big = world #1"}, File.ReadAllLines(Sheet))
     End Sub
 
     <Fact>
