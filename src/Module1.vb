@@ -50,44 +50,44 @@ Module Module1
         Dim Set_args() As String = System.Environment.GetCommandLineArgs()
         ' CommErrMsg ends the process, so later lines never see bad arguments.
         If Set_args.Length <> 3 Then
-            CommErrMsg(ShowMsgErr1, "", 1)
+            CommErrMsg(ShowMsgErr1, "", Error_In_Init)
         End If
         If My.Computer.FileSystem.FileExists(Set_args(1)) = False Then
-            CommErrMsg(Set_args(1) & ShowMsgErr2, "", 2)
+            CommErrMsg(Set_args(1) & ShowMsgErr2, "", Error_In_Settings)
         End If
         Dim Target_set_f_name As String = Set_args(1)
         Dim Host_URL As String = Set_args(2)
         Dim MyLine(0) As String
         Try
             If My.Computer.FileSystem.GetFileInfo(Target_set_f_name).Length < 9 Then
-                CommErrMsg(Target_set_f_name & ShowMsgErr3, "", 2)
+                CommErrMsg(Target_set_f_name & ShowMsgErr3, "", Error_In_Settings)
             End If
             ' CR is removed so that CRLF and LF files split the same way. The file must hold
             ' exactly four lines: URL, XPath, ID and mode. A trailing newline makes five and is
             ' rejected.
             MyLine = Replace(My.Computer.FileSystem.ReadAllText(Target_set_f_name), Chr(13), "").Split(Chr(10))
         Catch ex As Exception
-            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", 2)
+            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", Error_In_Settings)
         End Try
 
         If MyLine.Length <> 4 OrElse Not IsThisURL(MyLine(0)) Then
-            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", 2)
+            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", Error_In_Settings)
         End If
         Dim Target_URL As String = MyLine(0)
         Dim Target_XPath As String = MyLine(1)
         Dim Target_Type As Integer
         If Integer.TryParse(MyLine(3), Target_Type) = False Then
-            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", 2)
+            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", Error_In_Settings)
         ElseIf Target_Type > 1 OrElse Target_Type < 0 Then
-            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", 2)
+            CommErrMsg(Target_set_f_name & ShowMsgErr3, "", Error_In_Settings)
         End If
         If IsThisURL(Host_URL) = False Then
-            CommErrMsg(Host_URL & Get_abbreviation_str(ShowMsgErr8), "", 2)
+            CommErrMsg(Host_URL & Get_abbreviation_str(ShowMsgErr8), "", Error_In_Settings)
         End If
         Dim Host_ID As String = MyLine(2).Trim()
         ' Comma is forbidden in the ID.
         If InStr(Host_ID, ",") > 0 Then
-            CommErrMsg(Host_URL & ShowMsgErr9, "", 2)
+            CommErrMsg(Host_URL & ShowMsgErr9, "", Error_In_Settings)
         End If
         Console.ForegroundColor = ConsoleColor.Cyan
         Console.Write("< Target URL   > ")
@@ -144,7 +144,7 @@ Module Module1
                 Thread.Sleep(5)
             End While
             If Elements_Data = "null" Then
-                CommErrMsg(ShowMsgErr5, "", 4)
+                CommErrMsg(ShowMsgErr5, "", Error_In_Target_Parse)
             End If
             ' Decodes the escapes, then drops the first and last characters, which are the JSON
             ' quotes. For example, "\"12.5\"" becomes 12.5.
@@ -155,7 +155,7 @@ Module Module1
             tryT += 1
             ' After the third failed parse, tryT is 4 and the process exits with code 4.
             If tryT = 4 AndAlso ContentReady = False Then
-                CommErrMsg(ShowMsgErr6, Elements_Data, 4)
+                CommErrMsg(ShowMsgErr6, Elements_Data, Error_In_Target_Parse)
             End If
         End While
         Select Case Target_Type
@@ -202,7 +202,7 @@ Module Module1
                 Host_Connect_done = False
                 try3 += 1
                 If try3 = 4 Then
-                    CommErrMsg(ShowMsgErr7, Host_Error_Str, 5)
+                    CommErrMsg(ShowMsgErr7, Host_Error_Str, Error_In_Host_connect)
                 End If
             End If
         End While
