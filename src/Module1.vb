@@ -180,9 +180,9 @@ Module Module1
         Console.WriteLine(Get_abbreviation_str(Host_ID))
         Console.WriteLine("")
         Console.ForegroundColor = ConsoleColor.Yellow
-        Dim try3 As Integer = 1
+        Dim tryH As Integer = 1
         While True
-            Console.WriteLine("Connecting to Host... " & try3.ToString & "/3 trying...")
+            Console.WriteLine("Connecting to Host... " & tryH.ToString & "/3 trying...")
             Console.WriteLine("")
             ' Each value is escaped, so "&", "=" and "#" in it reach the host as data.
             ConnectToUrlAsync(Host_URL, "?id=" & System.Uri.EscapeDataString(Host_ID) & "&text=" & System.Uri.EscapeDataString(Elements_Data))
@@ -200,8 +200,8 @@ Module Module1
                 ' Flags are reset so the next attempt's wait loop waits for its own result.
                 Host_Success = False
                 Host_Connect_done = False
-                try3 += 1
-                If try3 = 4 Then
+                tryH += 1
+                If tryH = 4 Then
                     CommErrMsg(ShowMsgErr7, Host_Error_Str, Error_In_Host_connect)
                 End If
             End If
